@@ -232,14 +232,14 @@ Partial Public Class MarcoPoloGenerate
                 End Using
 
                 ' One line per card read, matching the number of data rows written.
-                result &= String.Format("{0} lignes{1}", lstCartes.Count, vbCrLf)
+                result = String.Format("{0} lignes{1}", lstCartes.Count, vbCrLf)
 
             End Using
 
             r = True
 
         Catch ex As Exception
-            result &= ex.Message & vbCrLf
+            result = ex.Message & vbCrLf
             r = False
         End Try
 
@@ -311,7 +311,7 @@ Partial Public Class MarcoPoloGenerate
                 ' logged Count re-runs it against the database.
                 Dim lstRefProduit = (From m In db.Model
                                      Where m.id > 0
-                                     Select New With {.id = m.id, .visible = m.visible, .nomMod = m.nom, .nomCat = m.SousCategorie.nom, .nomSCat = m.SousCategorie.Categorie.nom, .nomFourn = m.FournMag.raison_sociale})
+                                     Select New With {.id = m.id, .visible = m.visible, .nomMod = m.nom, .nomCat = m.SousCategorie.Categorie.nom, .nomSCat = m.SousCategorie.nom, .nomFourn = m.FournMag.raison_sociale})
 
                 ' First purchase date per model, loaded fully into memory before writing. It is
                 ' exported as the product's creation date. Models never sold get 01/01/1900.
@@ -358,14 +358,14 @@ Partial Public Class MarcoPoloGenerate
 
                 End Using
 
-                result &= String.Format("{0} lignes{1}", lstRefProduit.Count, vbCrLf)
+                result = String.Format("{0} lignes{1}", lstRefProduit.Count, vbCrLf)
 
             End Using
 
             r = True
 
         Catch ex As Exception
-            result &= ex.Message & vbCrLf
+            result = ex.Message & vbCrLf
             r = False
         End Try
 
@@ -427,14 +427,14 @@ Partial Public Class MarcoPoloGenerate
 
                 End Using
 
-                result &= String.Format("{0} lignes{1}", lstRefArt.Count, vbCrLf)
+                result = String.Format("{0} lignes{1}", lstRefArt.Count, vbCrLf)
 
             End Using
 
             r = True
 
         Catch ex As Exception
-            result &= ex.Message & vbCrLf
+            result = ex.Message & vbCrLf
             r = False
         End Try
 
