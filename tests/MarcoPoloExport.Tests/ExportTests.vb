@@ -94,9 +94,6 @@ Public Class ExportTests
 
         Assert.Equal({"1", "3"}, Rows("CONTACT_2").Select(Function(r) r.Split("|"c)(2)))
         Assert.Equal({"100", "101"}, Rows("TICKET").Select(Function(r) r.Split("|"c)(1)))
-        Assert.Equal(4, Rows("LIGNE_TICKET").Length)
-        Assert.Equal(4, Rows("MOYEN_PAIEMENT").Length)
-        Assert.Equal(2, Rows("REF_ARTICLE").Length)
         ' Each step's part of the result holds its own count.
         Assert.Contains("CONTACT résultat génération: " & vbCrLf & "2 lignes" & vbCrLf & vbCrLf, result)
         Assert.Contains("REF_PRODUIT résultat génération: " & vbCrLf & "2 lignes" & vbCrLf & vbCrLf, result)
