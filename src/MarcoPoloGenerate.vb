@@ -399,7 +399,7 @@ Partial Public Class MarcoPoloGenerate
                     strmOut.WriteLine("""Marque""|""Code Article""|""Code Produit""|""Couleur""|""Taille""|""Flag actif""|""Date création""|""Date modification""|""Date désactivation""|""Univers""|""Famille article niveau 4""|""Collection article""")
 
                     For Each munit In lstRefArt
-                        flagActif = If(munit.visible.Value, "O", "N")
+                        flagActif = If(munit.visible, "O", "N")
 
                         If dicStatsAchat.ContainsKey(munit.id) Then
                             dateModif = dicStatsAchat(munit.id)
@@ -418,7 +418,7 @@ Partial Public Class MarcoPoloGenerate
                         strSep.AddElement(flagActif)                                    '"Flag actif"
                         strSep.AddElement(String.Format("{0:dd/MM/yyyy}", dateModif))   '"Date création"
                         strSep.AddElement("")                                           '"Date modification"
-                        strSep.AddElement(String.Format("{0:dd/MM/yyyy}", dateModif))   '"Date désactivation"
+                        strSep.AddElement("")                                           '"Date désactivation"
                         strSep.AddElement("")                                           '"Univers"
                         strSep.AddElement("")                                           '"Famille article niveau 4"
                         strSep.AddElement("")                                           '"Collection article"

@@ -157,10 +157,15 @@ Public Class ExportTests
 
     <Fact>
     Public Sub RefArticleHoldsTheArticlesByEan()
+        ' Article 52's visibility is unset.
+        Using db As New dcMarcoPoloDataContext(gCxString)
+            db.Insert(New Article With {.id = 52, .idMod = 5, .idCouleur = 1, .idTaille = 1, .codeB_EAN = "3000000000052"})
+        End Using
         Run(False)
 
-        Assert.Equal({"PS|3000000000050|5|Rouge 'vif'|M|O|02/01/2026||02/01/2026|||",
-                      "PS|3000000000051|6|Rouge 'vif'|M|N|01/01/1900||01/01/1900|||"}, Rows("REF_ARTICLE"))
+        Assert.Equal({"PS|3000000000050|5|Rouge 'vif'|M|O|02/01/2026|||||",
+                      "PS|3000000000051|6|Rouge 'vif'|M|N|01/01/1900|||||",
+                      "PS|3000000000052|5|Rouge 'vif'|M|N|01/01/1900|||||"}, Rows("REF_ARTICLE"))
     End Sub
 
     <Fact>
