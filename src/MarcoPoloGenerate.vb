@@ -1,4 +1,3 @@
-Imports System.Linq.Expressions
 Imports System.IO
 Imports Syvoza
 Imports MarcoPoloExport.def
@@ -172,7 +171,7 @@ Partial Public Class MarcoPoloGenerate
                         strSep.AddElement("PS")                         '"Marque"
                         strSep.AddElement("BO")                         '"Source"
                         strSep.AddElement(carte.id)                     '"ID Contact"
-                        strSep.AddElement(CInt(intitules(carte.intitule)))    '"Civilité"
+                        strSep.AddElement(intitules(carte.intitule))          '"Civilité"
                         strSep.AddElement("")                           '"Complement Civilité"
                         strSep.AddElement(carte.prenom)                 '"Prénom"
                         strSep.AddElement(carte.nom)                    '"Nom"
@@ -321,14 +320,12 @@ Partial Public Class MarcoPoloGenerate
                     Dim strSep As New slTools.cStringSeparator("|")
                     strSep.QuotedData = True
 
-                    Dim idProduit As Integer
                     Dim flagActif As String
                     Dim dateModif As Date
 
                     strmOut.WriteLine("""Marque""|""Code Produit""|""Famille produit niveau 1""|""Famille produit niveau 2""|""Famille produit niveau 3""|""Famille produit niveau 4""|""Libelle produit""|""Collection""|""Saison""|""Univers""|""Flag actif""|""Date création""|""Date modification""|""Date désactivation""")
 
                     For Each munit In lstRefProduit
-                        idProduit = munit.id
                         flagActif = If(munit.visible, "O", "N")
 
                         If dicStatsAchat.ContainsKey(munit.id) Then
