@@ -321,33 +321,33 @@ Partial Public Class MarcoPoloGenerate
                     strSep.QuotedData = True
 
                     Dim flagActif As String
-                    Dim dateModif As Date
+                    Dim dateCreation As Date
 
                     strmOut.WriteLine("""Marque""|""Code Produit""|""Famille produit niveau 1""|""Famille produit niveau 2""|""Famille produit niveau 3""|""Famille produit niveau 4""|""Libelle produit""|""Collection""|""Saison""|""Univers""|""Flag actif""|""Date création""|""Date modification""|""Date désactivation""")
 
-                    For Each munit In lstRefProduit
-                        flagActif = If(munit.visible, "O", "N")
+                    For Each produit In lstRefProduit
+                        flagActif = If(produit.visible, "O", "N")
 
-                        If dicStatsAchat.ContainsKey(munit.id) Then
-                            dateModif = dicStatsAchat(munit.id)
+                        If dicStatsAchat.ContainsKey(produit.id) Then
+                            dateCreation = dicStatsAchat(produit.id)
                         Else
-                            dateModif = New Date(1900, 1, 1)
+                            dateCreation = New Date(1900, 1, 1)
                         End If
 
                         strSep.Clean()
                         strSep.AddElement("PS")                                         '"Marque"
-                        strSep.AddElement(munit.id)                                     '"Code Produit"
-                        strSep.AddElement(munit.nomCat)                                 '"Famille produit niveau 1"
-                        strSep.AddElement(munit.nomSCat)                                '"Famille produit niveau 2"
+                        strSep.AddElement(produit.id)                                   '"Code Produit"
+                        strSep.AddElement(produit.nomCat)                               '"Famille produit niveau 1"
+                        strSep.AddElement(produit.nomSCat)                              '"Famille produit niveau 2"
                         strSep.AddElement("")                                           '"Famille produit niveau 3"
                         strSep.AddElement("")                                           '"Famille produit niveau 4"
-                        strSep.AddElement(munit.nomMod.Replace("""", "'"))              '"Libelle produit"
+                        strSep.AddElement(produit.nomMod.Replace("""", "'"))            '"Libelle produit"
                         ' The supplier's name fills the Collection column.
-                        strSep.AddElement(munit.nomFourn.Replace("""", "'"))            '"Collection"
+                        strSep.AddElement(produit.nomFourn.Replace("""", "'"))          '"Collection"
                         strSep.AddElement("")                                           '"Saison"
                         strSep.AddElement("")                                           '"Univers"
                         strSep.AddElement(flagActif)                                    '"Flag actif"
-                        strSep.AddElement(String.Format("{0:dd/MM/yyyy}", dateModif))   '"Date création"
+                        strSep.AddElement(String.Format("{0:dd/MM/yyyy}", dateCreation)) '"Date création"
                         strSep.AddElement("")                                           '"Date modification"
                         strSep.AddElement("")                                           '"Date désactivation"
                         strmOut.WriteLine(strSep.Build)
@@ -391,29 +391,29 @@ Partial Public Class MarcoPoloGenerate
                     strSep.QuotedData = True
 
                     Dim flagActif As String
-                    Dim dateModif As Date
+                    Dim dateCreation As Date
 
                     strmOut.WriteLine("""Marque""|""Code Article""|""Code Produit""|""Couleur""|""Taille""|""Flag actif""|""Date création""|""Date modification""|""Date désactivation""|""Univers""|""Famille article niveau 4""|""Collection article""")
 
-                    For Each munit In lstRefArt
-                        flagActif = If(munit.visible, "O", "N")
+                    For Each article In lstRefArt
+                        flagActif = If(article.visible, "O", "N")
 
-                        If dicStatsAchat.ContainsKey(munit.id) Then
-                            dateModif = dicStatsAchat(munit.id)
+                        If dicStatsAchat.ContainsKey(article.id) Then
+                            dateCreation = dicStatsAchat(article.id)
                         Else
-                            dateModif = New Date(1900, 1, 1)
+                            dateCreation = New Date(1900, 1, 1)
                         End If
 
                         strSep.Clean()
                         strSep.AddElement("PS")                                         '"Marque"
                         ' The article is identified by its EAN barcode. Code Produit is the model
                         ' id, which matches Code Produit in REF_PRODUIT.
-                        strSep.AddElement(munit.codeB_EAN)                              '"Code Article"
-                        strSep.AddElement(munit.idMod)                                  '"Code Produit"
-                        strSep.AddElement(munit.couleur.Replace("""", "'"))             '"Couleur"
-                        strSep.AddElement(munit.taille)                                 '"Taille"
+                        strSep.AddElement(article.codeB_EAN)                            '"Code Article"
+                        strSep.AddElement(article.idMod)                                '"Code Produit"
+                        strSep.AddElement(article.couleur.Replace("""", "'"))           '"Couleur"
+                        strSep.AddElement(article.taille)                               '"Taille"
                         strSep.AddElement(flagActif)                                    '"Flag actif"
-                        strSep.AddElement(String.Format("{0:dd/MM/yyyy}", dateModif))   '"Date création"
+                        strSep.AddElement(String.Format("{0:dd/MM/yyyy}", dateCreation)) '"Date création"
                         strSep.AddElement("")                                           '"Date modification"
                         strSep.AddElement("")                                           '"Date désactivation"
                         strSep.AddElement("")                                           '"Univers"
